@@ -47,6 +47,15 @@ Public Class Module1Tests
         Assert.Contains("IPtoInt(192.168.1.300)", ErrorText)
     End Sub
 
+    ' .ci/run puts 192.0.2.77 in the ARP table; 192.0.2.78 is not there.
+    <Fact>
+    Public Sub GetMacAddressStringReadsTheArpTable()
+        Assert.Equal("02-AB-CD-00-02-77", GetMacAddressString("192.0.2.77"))
+        Assert.Equal("00-00-00-00-00-00", GetMacAddressString("192.0.2.78"))
+        Assert.Equal("", GetMacAddressString("not an address"))
+        Assert.Contains("GetMacAddressString(not an address)", ErrorText)
+    End Sub
+
     <Fact>
     Public Sub TimesPackAsDayHourMinuteSecond()
         Assert.Equal("15090507", TimetoInts(New Date(2026, 12, 15, 9, 5, 7)))
