@@ -72,8 +72,9 @@ Module Module1
                 tmpip = ipList(i).ToString
                 len = tmpip.Length
                 If ip.Length < len Then len = ip.Length
-                ' Only a mismatch records a score. An address that matches over the whole shorter
-                ' length keeps a score of 0.
+                ' An address scores the length over which it agrees with ip from the start: up to
+                ' the first mismatch, or the whole shorter length.
+                saki(i) = len
                 For ii = 0 To len - 1
                     If ip(ii) <> tmpip(ii) Then
                         saki(i) = ii

@@ -33,6 +33,13 @@ Public Class Module1Tests
     End Function
 
     <Fact>
+    Public Sub GetMyIpFindsTheOwnAddressThatAgreesLongest()
+        Dim own As String = Net.Dns.GetHostAddresses(Net.Dns.GetHostName())(0).ToString
+        Assert.Equal(own, GetMyIp(own))
+        Assert.Equal(own, GetMyIp(own & "0"))
+    End Sub
+
+    <Fact>
     Public Sub IPtoIntAndInttoIPConvertEachOther()
         Assert.Equal(&HC0A8010A, IPtoInt(" 192.168.1.10 "))
         Assert.Equal("192.168.1.10", InttoIP(&HC0A8010A))
