@@ -42,7 +42,7 @@ Module Module1
     Public HtmlIpFlg As Boolean = True
     Public HtmlNameFlg As Boolean = True
     Public HtmlMacFlg As Boolean = True
-    Public Html1 As String = "<html lang=""ja""> <head><title>アクセス状況</title><meta http-equiv=""Refresh"" content=""60""  http-equiv=""Content-Type"" content=""text/html; charset=Shift_Jis""></head><body>"
+    Public Html1 As String = "<html lang=""ja""> <head><title>アクセス状況</title><meta http-equiv=""Refresh"" content=""60""><meta http-equiv=""Content-Type"" content=""text/html; charset=Shift_Jis""></head><body>"
     Public Html2 As String = "</body></html>"
     Public FontSize As Single = 9
 
@@ -283,6 +283,7 @@ Module Module1
             ErrorSave(1, "MDB_CRTDATABASE: " & ex.ToString)
             MsgBox(ex.ToString)
         End Try
+        If db.ActiveConnection IsNot Nothing Then db.ActiveConnection.Close()
         db = Nothing
 
     End Function
@@ -328,6 +329,7 @@ Module Module1
             ErrorSave(1, "MDB_CRTDATABASE: " & ex.ToString)
             MsgBox(ex.ToString)
         End Try
+        If db.ActiveConnection IsNot Nothing Then db.ActiveConnection.Close()
         db = Nothing
 
     End Function
@@ -401,6 +403,7 @@ Module Module1
             ErrorSave(1, "MDB_CRTDATABASE: " & ex.ToString)
             MsgBox(ex.ToString)
         End Try
+        If db.ActiveConnection IsNot Nothing Then db.ActiveConnection.Close()
         db = Nothing
     End Function
 

@@ -12,6 +12,8 @@ Namespace ADOX
 
     Friend Class Catalog
         Public ReadOnly Tables As New Tables
+        ' The connection that Create opens on the new file; it holds the file until it is closed.
+        Public ActiveConnection As Global.System.Data.OleDb.OleDbConnection
 
         'データベースの作成: an empty SQLite file at the connection string's Data Source
         Public Sub Create(ByVal connectionString As String)
@@ -22,6 +24,8 @@ Namespace ADOX
             End If
             Global.Mono.Data.Sqlite.SqliteConnection.CreateFile(source.DataSource)
             Tables.ConnectionString = source.ConnectionString
+            ActiveConnection = New Global.System.Data.OleDb.OleDbConnection With {.ConnectionString = connectionString}
+            ActiveConnection.Open()
         End Sub
     End Class
 
