@@ -12,7 +12,8 @@ Namespace ADOX
 
     Friend Class Catalog
         Public ReadOnly Tables As New Tables
-        ' The connection that Create opens on the new file; it holds the file until it is closed.
+        ' The connection that Create opens on the new file, through which the tables are appended; it
+        ' holds the file until it is closed.
         Public ActiveConnection As Global.System.Data.OleDb.OleDbConnection
 
         'データベースの作成: an empty SQLite file at the connection string's Data Source
@@ -23,14 +24,14 @@ Namespace ADOX
                 Throw New System.IO.IOException("Database already exists: " & source.DataSource)
             End If
             Global.Mono.Data.Sqlite.SqliteConnection.CreateFile(source.DataSource)
-            Tables.ConnectionString = source.ConnectionString
             ActiveConnection = New Global.System.Data.OleDb.OleDbConnection With {.ConnectionString = connectionString}
             ActiveConnection.Open()
+            Tables.Connection = ActiveConnection
         End Sub
     End Class
 
     Friend Class Tables
-        Friend ConnectionString As String
+        Friend Connection As Global.System.Data.OleDb.OleDbConnection
 
         'テーブルを作成し、その後インデックスを作成する
         Public Sub Append(ByVal table As Table)
@@ -39,14 +40,11 @@ Namespace ADOX
             For Each index In table.Indexes.Definitions
                 sql.Add("CREATE INDEX [" & index.Key & "] ON [" & table.Name & "] ([" & index.Value & "])")
             Next
-            Using con As New Global.Mono.Data.Sqlite.SqliteConnection(ConnectionString)
-                con.Open()
-                For Each statement In sql
-                    Using cmd As New Global.Mono.Data.Sqlite.SqliteCommand(statement, con)
-                        cmd.ExecuteNonQuery()
-                    End Using
-                Next
-            End Using
+            For Each statement In sql
+                Using cmd As New Global.Mono.Data.Sqlite.SqliteCommand(statement, Connection.Sqlite)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
         End Sub
     End Class
 
