@@ -193,12 +193,11 @@ Module Module1
 
     '数値を日時に変換
     Public Function InttoTimes(ByVal ID As Integer) As String
-        Dim D As Integer = CInt(ID \ 1000000)
-        Dim H As Integer = CInt((ID Mod 1000000) \ 10000)
-        Dim M As Integer = CInt((ID Mod 10000) \ 100)
-        Dim S As Integer = CInt(ID Mod 100)
+        Dim D As Integer = ID \ 1000000
+        Dim H As Integer = (ID Mod 1000000) \ 10000
+        Dim M As Integer = (ID Mod 10000) \ 100
+        Dim S As Integer = ID Mod 100
         Dim Dtstr As String
-        Dim cnt As Integer = 0
 
         Dim tmpdate As Date = Now
         Dim YY As Integer = tmpdate.Year
