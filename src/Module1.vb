@@ -135,8 +135,7 @@ Module Module1
             tmpb2(1) = tmpb(2)
             tmpb2(2) = tmpb(1)
             tmpb2(3) = tmpb(0)
-            Dim tmpi As IPAddress = New IPAddress(tmpb2)
-            Return tmpi.ToString
+            Return New IPAddress(tmpb2).ToString
 
         Catch ex As Exception
             ErrorSave(1, "InttoIP(" & IIP.ToString & "): " & ex.ToString)
