@@ -414,7 +414,6 @@ Module Module1
         Dim Cmd2 As New OleDbCommand
 
         Try
-            Con2 = New OleDbConnection
             Con2.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & FileName
             Cmd2.Connection = Con2
             Con2.Open()
