@@ -231,7 +231,6 @@ Module Module1
 
     Function MDB_CRTDATABASE(ByVal filename As String) As Boolean
         Dim strData_Source As String
-        Dim strTable As String
 
         MDB_CRTDATABASE = False
 
@@ -253,10 +252,9 @@ Module Module1
             'データベースの作成
             db.Create(strData_Source)
             'テーブルの作成
-            strTable = "LogDataTable"
             tb = New ADOX.Table
             With tb
-                .Name = strTable
+                .Name = "LogDataTable"
                 'フィールドの作成
                 .Columns.Append("label", ADOX.DataTypeEnum.adWChar, 1)
                 .Columns.Append("lan", ADOX.DataTypeEnum.adWChar, 1)
@@ -289,7 +287,6 @@ Module Module1
 
     Function MDB_CRTDATABASE2(ByVal filename As String) As Boolean
         Dim strData_Source As String
-        Dim strTable As String
 
         MDB_CRTDATABASE2 = False
 
@@ -308,10 +305,9 @@ Module Module1
             'データベースの作成
             db.Create(strData_Source)
             'テーブルの作成
-            strTable = "DNSQueryTable"
             tb = New ADOX.Table
             With tb
-                .Name = strTable
+                .Name = "DNSQueryTable"
                 'フィールドの作成
                 .Columns.Append("host_name", ADOX.DataTypeEnum.adVarWChar)
                 .Columns.Append("date_time", ADOX.DataTypeEnum.adInteger)
@@ -335,7 +331,6 @@ Module Module1
 
     Function MDB_CRTDATABASE3(ByVal filename As String) As Boolean
         Dim strData_Source As String
-        Dim strTable As String
 
         MDB_CRTDATABASE3 = False
 
@@ -356,10 +351,9 @@ Module Module1
             db.Create(strData_Source)
 
             'テーブルの作成 HostDt
-            strTable = "HostDt"
             tb = New ADOX.Table
             With tb
-                .Name = strTable
+                .Name = "HostDt"
                 'フィールドの作成
                 .Columns.Append("ipval", ADOX.DataTypeEnum.adInteger)
                 .Columns.Append("host_name", ADOX.DataTypeEnum.adVarWChar)
@@ -370,10 +364,9 @@ Module Module1
             db.Tables.Append(tb)
 
             'テーブルの作成 IpMacDhcpDt
-            strTable = "IpMacDhcpDt"
             tb = New ADOX.Table
             With tb
-                .Name = strTable
+                .Name = "IpMacDhcpDt"
                 'フィールドの作成
                 .Columns.Append("ipval", ADOX.DataTypeEnum.adInteger)
                 .Columns.Append("mac_address", ADOX.DataTypeEnum.adVarWChar)
@@ -383,10 +376,9 @@ Module Module1
             db.Tables.Append(tb)
 
             'テーブルの作成 DnsHostDt
-            strTable = "DnsHostDt"
             tb = New ADOX.Table
             With tb
-                .Name = strTable
+                .Name = "DnsHostDt"
                 'フィールドの作成
                 .Columns.Append("ipval", ADOX.DataTypeEnum.adInteger)
                 .Columns.Append("host_name", ADOX.DataTypeEnum.adVarWChar)
